@@ -23,7 +23,7 @@ Public Class ubnt
 
     Public ReadOnly Property ip As String Implements IHardwareMfg.ip
         Get
-            Return "192.168.1.20"
+            Return If(Environment.GetEnvironmentVariable("UBNT_IP"), "192.168.1.20")
         End Get
     End Property
 
