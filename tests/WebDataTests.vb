@@ -3,9 +3,12 @@ Imports Xunit
 ' Runs against the download site stand-in that stubs/start starts, serving stubs/downloads/.
 Public Class WebDataTests
 
-    Private Const Site As String = "http://downloads.torbetor.org/firmware/ubnt/"
+    Private Const Site As String = WebData.ReleaseBaseUrl
     Private ReadOnly web As New WebData
-    Private ReadOnly dir As String = IO.Directory.CreateTempSubdirectory().FullName & IO.Path.DirectorySeparatorChar
+
+    Private Shared Function NewFolder() As String
+        Return IO.Directory.CreateTempSubdirectory().FullName & IO.Path.DirectorySeparatorChar
+    End Function
 
     Public Sub New()
         Environment.SetEnvironmentVariable("UBNT_IP", "127.0.0.2")
@@ -13,6 +16,7 @@ Public Class WebDataTests
 
     <Fact>
     Public Sub LocalFactoryListHoldsOnlyFactoryImages()
+        Dim dir As String = NewFolder()
         For Each f In {"a-ubnt-bullet-m-squashfs-factory.bin", "b-ubnt-nano-m-factory.bin", "c-sysupgrade.bin"}
             IO.File.WriteAllText(dir & f, "")
         Next
@@ -69,6 +73,7 @@ Public Class WebDataTests
 
     <Fact>
     Public Sub DownloadsLandUnderTheFolderGiven()
+        Dim dir As String = NewFolder()
         web.getProductImage(Site & "images/bullet-m.png", dir)
         web.getStockFirmware(Site & "stock/XW.v6.1.7.bin", dir)
         web.getNightlyFirmware("torbetor-r4501-ubnt-rocket-m-squashfs-factory.bin", dir)
