@@ -74,6 +74,7 @@ Public Class ubnt
 
     Public Function getMode(ByRef nic As System.Net.NetworkInformation.NetworkInterface, Optional includeTORBETOR As Boolean = False) As IHardwareMfg.Bootmode Implements IHardwareMfg.getMode
         nic = nic
+        ProbeResult = IHardwareMfg.Bootmode.UNKNOWN
         If includeTORBETOR = True Then
             If NetworkManagement.SetDHCP(nic) Then
                 If inTORBETORMode() Then
@@ -115,8 +116,7 @@ Public Class WebData
         Try
             ReleasedFirmwareCache = fetchFirmwareFactoryList(FileVersion.Release)
             NightlyFirmwareCache = fetchFirmwareFactoryList(FileVersion.Nightly)
-            fetchHardwareInfo()
-            result = True
+            result = fetchHardwareInfo()
         Catch ex As Exception
         End Try
         Return result
@@ -244,7 +244,9 @@ Public Class WebData
     Public Function listStockFirmware() As List(Of String)
         Dim result As List(Of String) = New List(Of String)
         If IsNothing(StockFirmwareCache) Then
-            fetchHardwareInfo()
+            If Not fetchHardwareInfo() Then
+                Return result
+            End If
         End If
         For Each x In StockFirmwareCache
             Try
@@ -288,7 +290,7 @@ Public Class WebData
     Public Function getNightlyFirmware(filename As String, localpath As String) As String
         Dim d As New DownloadFile
         d.GetFile(NightlyBaseUrl + filename, localpath + filename)
-        Return localpath
+        Return localpath + filename
     End Function
 
 End Class

@@ -21,7 +21,17 @@ Public Class UbntTests
 
     <Fact>
     Public Sub DeviceWithSSHAndWebAdminIsInItsOS()
-        Assert.Equal(IHardwareMfg.Bootmode.OS, New ubnt().getMode(Nothing))
+        Dim hw As New ubnt
+        Assert.Equal(IHardwareMfg.Bootmode.OS, hw.getMode(Nothing))
+        ' probed again once only its SSH port answers, with no OS behind it: neither in its OS nor in its loader
+        Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Parse("127.0.0.4"), 22)
+        listener.Start()
+        Environment.SetEnvironmentVariable("UBNT_IP", "127.0.0.4")
+        Try
+            Assert.Equal(IHardwareMfg.Bootmode.UNKNOWN, hw.getMode(Nothing))
+        Finally
+            listener.Stop()
+        End Try
     End Sub
 
     <Fact>

@@ -64,6 +64,14 @@ Public Class WebDataTests
     <Fact>
     Public Sub StockFirmwareIsListed()
         Assert.Equal({Site & "stock/XM.v6.1.7.bin", Site & "stock/XW.v6.1.7.bin"}, web.listStockFirmware())
+        ' a site without its hardware info has no stock firmware to list
+        Dim file As String = IO.Path.Combine(AppContext.BaseDirectory, "../../../../stubs/downloads/firmware/ubnt/hardwareinfo.json")
+        IO.File.Move(file, file & ".away")
+        Try
+            Assert.Empty(New WebData().listStockFirmware())
+        Finally
+            IO.File.Move(file & ".away", file)
+        End Try
     End Sub
 
     <Fact>
