@@ -73,7 +73,6 @@ Public Class ubnt
     End Function
 
     Public Function getMode(ByRef nic As System.Net.NetworkInformation.NetworkInterface, Optional includeTORBETOR As Boolean = False) As IHardwareMfg.Bootmode Implements IHardwareMfg.getMode
-        nic = nic
         ProbeResult = IHardwareMfg.Bootmode.UNKNOWN
         If includeTORBETOR = True Then
             If NetworkManagement.SetDHCP(nic) Then
@@ -223,13 +222,11 @@ Public Class WebData
     End Function
 
     Public Function listProductImages() As List(Of String)
-        Dim d As New DownloadFile
         Dim result As List(Of String) = New List(Of String)
-        Dim mfg As List(Of String) = New List(Of String)
         If IsNothing(HICache) Then
             fetchHardwareInfo()
         End If
-        For Each x In CType(HICache, Newtonsoft.Json.Linq.JToken).SelectTokens("*")
+        For Each x In HICache.SelectTokens("*")
             Try
                 Dim y As Newtonsoft.Json.Linq.JToken = x.SelectToken("product_image", True)
                 If Not String.Equals(CType(y, String), "") Then
