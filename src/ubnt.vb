@@ -64,7 +64,7 @@ Public Class ubnt
     End Function
 
     Public Function inLoaderMode() As Boolean Implements IHardwareMfg.inLoaderMode
-        Return NetworkManagement.IsAlive(ip) And Not NetworkManagement.ProbePort(ip, 22)
+        Return NetworkManagement.IsAlive(ip) And Not NetworkManagement.ProbePort(ip, port)
     End Function
 
     Public Function inTORBETORMode() As Boolean Implements IHardwareMfg.inTORBETORMode
