@@ -167,7 +167,7 @@ Public Class WebData
 
     Public Function fetchFirmwareFactoryList(fileVer As FileVersion, Optional firmwareDir As String = "") As List(Of String)
         Dim data As String
-        Dim o() As String
+        Dim lines() As String
 
         Dim result As New List(Of String)
         Select Case fileVer
@@ -178,8 +178,8 @@ Public Class WebData
                     Else
                         data = web.DownloadString(NightlyBaseUrl & "firmware.all-factory.list")
                     End If
-                    o = data.Split(Chr(10))
-                    For Each x As String In o
+                    lines = data.Split(vbLf)
+                    For Each x As String In lines
                         If x <> "" Then
                             If x.Contains("-squashfs") Then
                                 result.Add(x)
@@ -228,9 +228,9 @@ Public Class WebData
         End If
         For Each x In HICache.SelectTokens("*")
             Try
-                Dim y As Newtonsoft.Json.Linq.JToken = x.SelectToken("product_image", True)
-                If Not String.Equals(CType(y, String), "") Then
-                    result.Add(CType(y, String))
+                Dim productImage As Newtonsoft.Json.Linq.JToken = x.SelectToken("product_image", True)
+                If Not String.Equals(CType(productImage, String), "") Then
+                    result.Add(CType(productImage, String))
                 End If
             Catch ex As Newtonsoft.Json.JsonException
             End Try
